@@ -275,8 +275,24 @@ Public Class PropLib
 
 #End Region
 
+#Region "Startup"
+    ''' <summary>
+    ''' Initializes Propellent.dll with no owner window and no stored preferences, then opens the gate.
+    ''' </summary>
+    Public Sub New()
+        InitPropellent(IntPtr.Zero, False, IntPtr.Zero)
+        fx = True
+    End Sub
+#End Region
+
 #Region "Cleanup"
+    ''' <summary>
+    ''' Finalizes Propellent.dll and closes the gate again. A second call does nothing.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        If fx = False Then Return
+        FinalizePropellent()
+        fx = False
     End Sub
 #End Region
 
