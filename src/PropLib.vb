@@ -63,7 +63,7 @@ Public Class PropLib
     ''' so Propellent.dll is never loaded. Getters return fixed defaults and setters and methods do
     ''' nothing.
     ''' </summary>
-    Private fx As Boolean = False
+    Private Initialized As Boolean = False
 #End Region
 
 #Region "Import Function List"
@@ -148,12 +148,12 @@ Public Class PropLib
         Get
             ' When gated the getter reports DTR even though the library was never asked, so this
             ' value does not confirm the real setting.
-            If fx = False Then Return ResetSig.DTR
+            If Initialized = False Then Return ResetSig.DTR
             Return GetResetSignal()
         End Get
         Set(ByVal value As ResetSig)
             ' When gated the assignment is dropped silently, and a later read still returns DTR.
-            If fx = False Then Return
+            If Initialized = False Then Return
             SetResetSignal(value)
         End Set
     End Property
@@ -167,12 +167,12 @@ Public Class PropLib
     Public Property SearchSerial() As UInteger
         Get
             ' When gated the getter reports zero without asking the library.
-            If fx = False Then Return 0
+            If Initialized = False Then Return 0
             Return GetSerialSearchMethod()
         End Get
         Set(ByVal value As UInteger)
             ' When gated the assignment is dropped silently, and a later read still returns zero.
-            If fx = False Then Return
+            If Initialized = False Then Return
             SetSerialSearchMethod(value)
         End Set
     End Property
@@ -194,11 +194,11 @@ Public Class PropLib
         Get
             ' When gated this returns Nothing, not an empty string, so callers must check for
             ' Nothing before using the result.
-            If fx = False Then Return Nothing
+            If Initialized = False Then Return Nothing
             Return GetSerialSearchRules.ToString
         End Get
         Set(ByVal value As String)
-            If fx = False Then Return
+            If Initialized = False Then Return
             ' The text is marshalled as an ANSI character buffer, so characters outside the system
             ' code page do not survive. A Nothing value gives an empty builder, so an empty rule
             ' string is sent.
@@ -215,7 +215,7 @@ Public Class PropLib
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub ShowPortDialog()
-        If fx = False Then Return
+        If Initialized = False Then Return
         ShowEditPorts()
     End Sub
 
@@ -229,7 +229,7 @@ Public Class PropLib
     Public Function GetComPorts(ByVal Scannable As Boolean) As String
         ' When gated this returns Nothing rather than an empty list, so callers must check for
         ' Nothing before using the result.
-        If fx = False Then Return Nothing
+        If Initialized = False Then Return Nothing
         Return GetPorts(Scannable).ToString
     End Function
 
@@ -245,7 +245,7 @@ Public Class PropLib
         Dim Data As New PropellerVerson
         Data.ComPort = -1
         Data.PropVerson = -1
-        If fx = False Then Return Data
+        If Initialized = False Then Return Data
         PV = GetPropellerVersion()
         ' A zero result leaves both fields at -1, so callers cannot tell a zero from the native
         ' call apart from the gated case.
@@ -265,7 +265,7 @@ Public Class PropLib
     ''' <param name="LoadType">Which mode that you wish to load.</param>
     ''' <remarks></remarks>
     Public Sub Download(ByVal Filename As String, ByVal LoadType As LoadType)
-        If fx = False Then Return
+        If Initialized = False Then Return
         Dim TmpBuffer As StringBuilder
         ' The path is marshalled as ANSI, so characters outside the system code page do not
         ' survive. A Nothing filename becomes an empty string rather than an error.
@@ -281,7 +281,7 @@ Public Class PropLib
     ''' </summary>
     Public Sub New()
         InitPropellent(IntPtr.Zero, False, IntPtr.Zero)
-        fx = True
+        Initialized = True
     End Sub
 #End Region
 
@@ -290,9 +290,9 @@ Public Class PropLib
     ''' Finalizes Propellent.dll and closes the gate again. A second call does nothing.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If fx = False Then Return
+        If Initialized = False Then Return
         FinalizePropellent()
-        fx = False
+        Initialized = False
     End Sub
 #End Region
 
