@@ -202,8 +202,7 @@ Public Class PropLib
             ' The text is marshalled as an ANSI character buffer, so characters outside the system
             ' code page do not survive. A Nothing value gives an empty builder, so an empty rule
             ' string is sent.
-            Dim Temp As New StringBuilder(value)
-            SetSerialSearchRules(Temp)
+            SetSerialSearchRules(New StringBuilder(value))
         End Set
     End Property
 
@@ -266,11 +265,9 @@ Public Class PropLib
     ''' <remarks></remarks>
     Public Sub Download(ByVal Filename As String, ByVal LoadType As LoadType)
         If Initialized = False Then Return
-        Dim TmpBuffer As StringBuilder
         ' The path is marshalled as ANSI, so characters outside the system code page do not
         ' survive. A Nothing filename becomes an empty string rather than an error.
-        TmpBuffer = New StringBuilder(Filename)
-        DownloadToPropeller(TmpBuffer, LoadType)
+        DownloadToPropeller(New StringBuilder(Filename), LoadType)
     End Sub
 
 #End Region
