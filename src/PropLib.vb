@@ -252,8 +252,8 @@ Public Class PropLib
         ' The native result packs two values into one UInteger: the high 16 bits are the COM port
         ' and the low 16 bits are the chip version. For example, &H00040001 (262145) gives ComPort
         ' 4 and PropVerson 1.
-        Data.ComPort = CInt(Fix(CLng(PV))) >> 16
-        Data.PropVerson = CInt(Fix(CLng(PV))) And &HFFFF
+        Data.ComPort = CInt(PV) >> 16
+        Data.PropVerson = CInt(PV) And &HFFFF
         Return Data
     End Function
 
